@@ -1,0 +1,41 @@
+using System;
+using System.Runtime.CompilerServices;
+using Microsoft.WindowsCE.Forms;
+
+namespace ImapIdleService
+{
+public class MyMessageWindow: MessageWindow 
+{
+    private EventHandler eh_NewMessage;
+    public event EventHandler NewMessage
+    {
+        [MethodImpl(MethodImplOptions.Synchronized)]
+        add{this.eh_NewMessage +=(EventHandler) value;}
+        [MethodImpl(MethodImplOptions.Synchronized)]
+        remove{ this.eh_NewMessage -=(EventHandler) value;}
+    }
+    private EventHandler eh_redrawToday;
+    public event EventHandler RedrawToday
+    {
+        [MethodImpl(MethodImplOptions.Synchronized)]
+        add{this.eh_redrawToday +=(EventHandler) value;}
+        [MethodImpl(MethodImplOptions.Synchronized)]
+        remove{ this.eh_redrawToday -=(EventHandler) value;}
+    }
+    
+	/// <summary>
+	/// Every message is passed to NewMessage listeners first, with the Message itself as sender.
+	/// Only Msg values 49152 through 49161 also raise RedrawToday. Base handling runs last.
+	/// </summary>
+	protected override void WndProc(ref Message m) 
+	{
+		this.eh_NewMessage(m, new EventArgs());
+		// Both bounds are exclusive, so exactly ten values qualify.
+		if (m.Msg > 49151 && m.Msg < 49162)
+		{
+			this.eh_redrawToday(null, new EventArgs());
+		}
+		base.WndProc(ref m);
+	}
+}
+}
