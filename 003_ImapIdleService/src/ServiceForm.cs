@@ -613,7 +613,7 @@ namespace ImapIdleService
                     _notifyIcon.Visible = true;
                     PrintMessage("Current Status Changed to: " + _ConnectionStatus.ToString(), Name);
                 };
-                this.Invoke(safeNotifyCaller);
+                labelCurrentStatus.Invoke(safeNotifyCaller);
             }
             else
             {
@@ -664,7 +664,8 @@ namespace ImapIdleService
         /// <summary>
         /// Lines are wrapped at 33 characters, breaking at the last space within that window.
         /// Worked example: for a 50-character message with a space at index 20, the break "\r\n  "
-        /// is inserted at 20, and the next check starts at 53, past the end, so the loop stops.
+        /// is inserted at 20, and the next check starts at 57, past the inserted break and past the
+        /// end, so the loop stops.
         /// </summary>
         public void PrintMessage(string Message, string callingClass)
         {
@@ -686,7 +687,8 @@ namespace ImapIdleService
                     // When no space is found, the break is forced at exactly 33 characters into
                     // the window.
                     Message = Message.Insert(letter, "\r\n  ");
-                    letter += maxLength;
+                    // Skipping the four inserted characters keeps the next search off them.
+                    letter += maxLength + 4;
                 }
                 
                 
@@ -712,7 +714,9 @@ namespace ImapIdleService
                     textBoxMessages.Invalidate();
 
                 };
-                this.Invoke(safePrinter);
+                // Invoked through the checked control: while OnLoad runs, Mono's form runs an Invoke
+                // on the calling thread.
+                textBoxMessages.Invoke(safePrinter);
             }
             else
             {
@@ -818,6 +822,7 @@ namespace ImapIdleService
             }
         }
 
+        // This runs on the watcher thread, so the window is closed on its own thread through Invoke.
         private bool _StatusTimer_Tick()
         {
             try
@@ -828,18 +833,29 @@ namespace ImapIdleService
                     return false;
                 }
                 string base1 = "HKEY_CURRENT_USER\\Software\\SyteRia\\ES Settings";
-                string s1 = (string)Microsoft.Win32.Registry.GetValue(base1, "IMAPIDLE", "");
+                // Mono keeps a key's values while a handle to it is open, and the static calls leave
+                // theirs open: closing a write and a read handle makes the reads below load what the
+                // scheduler wrote since (Flush first saves this program's own writes).
+                Microsoft.Win32.RegistryKey settings = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("Software\\SyteRia\\ES Settings", true);
+                if (settings != null)
+                {
+                    settings.Flush();
+                    settings.Close();
+                    Microsoft.Win32.Registry.CurrentUser.OpenSubKey("Software\\SyteRia\\ES Settings").Close();
+                }
+                // Mono returns the default, not null, for a missing key, so null is the default.
+                string s1 = (string)Microsoft.Win32.Registry.GetValue(base1, "IMAPIDLE", null);
                 if (s1 == null)
                 {
                     PrintMessage("Registry not setup, Please run the Email Settings program", Name);
-                    this.Close();
+                    this.Invoke(new ThreadStart(this.Close));
                     return false;
                 }
-                s1 = (string)Microsoft.Win32.Registry.GetValue(base1, "IMAPRunning", "");
+                s1 = (string)Microsoft.Win32.Registry.GetValue(base1, "IMAPRunning", null);
                 if (s1 == null)
                 {
                     PrintMessage("Registry not setup, make sure you run Email Settings, and save your settings", Name);
-                    this.Close();
+                    this.Invoke(new ThreadStart(this.Close));
                     return false;
                 }
                 // IMAPRunning set to false acts as a stop request. Text that is not a boolean
@@ -864,7 +880,7 @@ namespace ImapIdleService
                 {
 
                     PrintMessage("Imap Idle is scheduled to close, starting shutdown", Name);
-                    this.Close();
+                    this.Invoke(new ThreadStart(this.Close));
                     return false;
                 }
             }
