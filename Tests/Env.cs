@@ -76,6 +76,16 @@ static class Env
         }
     }
 
+    /// <summary>An account's settings as Save writes them, in slot i.</summary>
+    public static void Slot(int i, string guid, string start, string end, string include)
+    {
+        string key = Key + "\\" + i;
+        Registry.SetValue(key, "GUID", guid);
+        Registry.SetValue(key, "StartLinger", start);
+        Registry.SetValue(key, "EndLinger", end);
+        Registry.SetValue(key, "Include", include);
+    }
+
     public static string Linger(string guid)
     {
         XmlDocument store = new XmlDocument();

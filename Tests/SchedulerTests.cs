@@ -21,15 +21,6 @@ public class SchedulerTests
         Registry.SetValue(Env.Key, "EndTimeWE", endWE);
     }
 
-    static void Slot(int i, string guid, string start, string end, string include)
-    {
-        string key = Env.Key + "\\" + i;
-        Registry.SetValue(key, "GUID", guid);
-        Registry.SetValue(key, "StartLinger", start);
-        Registry.SetValue(key, "EndLinger", end);
-        Registry.SetValue(key, "Include", include);
-    }
-
     static bool StartApplies(int day, int hour, int minute, int second)
     {
         // 2026-12-13 is a Sunday.
@@ -40,7 +31,7 @@ public class SchedulerTests
     public void InsideTheWindowTheStartSettingsApplyAndTheIdleServiceStarts()
     {
         Times("00:00:00", "23:59:59", "00:00:00", "23:59:59");
-        Slot(0, Env.Imap, "5", "1440", "True");
+        Env.Slot(0, Env.Imap, "5", "1440", "True");
         Registry.SetValue(Env.Key, "IMAPIDLE", "True");
         Process scheduler = Process.Start(Path.Combine(Env.Bin, "EmailSchedulerService.exe"));
         try
@@ -75,8 +66,8 @@ public class SchedulerTests
     [Fact]
     public void EmptySettingsAndAccountsNotIncludedAreLeftAlone()
     {
-        Slot(0, Env.Imap, "5", "", "True");
-        Slot(1, Env.Pop, "5", "30", "False");
+        Env.Slot(0, Env.Imap, "5", "", "True");
+        Env.Slot(1, Env.Pop, "5", "30", "False");
         Env.Call(Program, "Apply", false);
         Assert.Equal("60", Env.Linger(Env.Imap));
         Assert.Equal("0", Env.Linger(Env.Pop));

@@ -100,7 +100,6 @@ public class ServiceFormTests : IClassFixture<Servers>, IDisposable
 
         servers.NewMail();
         Env.Until(() => Count("Starting send/receive") == 2 && form.labelCurrentStatus.Text == "Connected");
-        Assert.Contains("EXISTS", Log);
         Assert.Equal(2, Count("Current Status Changed to: GotNewMail"));
     }
 

@@ -18,15 +18,6 @@ public class SettingsTests
         return Env.Field<Panel>(form, "panel1").Controls.Cast<AccountControl>().ToArray();
     }
 
-    static void Slot(int i, string guid, string start, string end)
-    {
-        string key = Env.Key + "\\" + i;
-        Registry.SetValue(key, "GUID", guid);
-        Registry.SetValue(key, "StartLinger", start);
-        Registry.SetValue(key, "EndLinger", end);
-        Registry.SetValue(key, "Include", "True");
-    }
-
     [Fact]
     public void ListsTheAccountsWithTheSettingsSavedForEach()
     {
@@ -34,9 +25,9 @@ public class SettingsTests
         Registry.SetValue(Env.Key, "EndTime", "18:00:00");
         Registry.SetValue(Env.Key, "StartTimeWE", "10:00:00");
         Registry.SetValue(Env.Key, "EndTimeWE", "12:15:00");
-        Slot(0, Env.Imap, "30", "1440");
+        Env.Slot(0, Env.Imap, "30", "1440", "True");
         // Slot 1 belongs to an account that is no longer the second one.
-        Slot(1, "{00000000-0000-0000-0000-000000000000}", "5", "60");
+        Env.Slot(1, "{00000000-0000-0000-0000-000000000000}", "5", "60", "True");
         Env.OnUi(() =>
         {
             Form1 form = new Form1();
