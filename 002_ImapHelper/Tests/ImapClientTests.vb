@@ -2,6 +2,8 @@ Imports System
 Imports System.Collections.Generic
 Imports System.Diagnostics
 Imports System.IO
+Imports System.Net
+Imports System.Net.Sockets
 Imports System.Text
 Imports System.Threading
 Imports Xunit
@@ -123,6 +125,17 @@ Public Class ImapClientTests
         Assert.Equal(4, Count("OK Idle completed") + 1)
         Assert.Equal(1, _notices)
         _client.Disconnect()
+    End Sub
+
+    <Fact>
+    Public Sub AServerThatSaysNothingForTheTimeoutEndsTheSessionWithATimeout()
+        Dim silent As New TcpListener(IPAddress.Loopback, 0)
+        silent.Start()
+        Dim client As New ImapClient("127.0.0.1", CType(silent.LocalEndpoint, IPEndPoint).Port, 1)
+        Dim started As DateTime = DateTime.Now
+        Assert.Throws(Of TimeoutException)(Sub() client.Connect("alice", "alicepw"))
+        Assert.True(DateTime.Now - started >= TimeSpan.FromSeconds(59))
+        silent.Stop()
     End Sub
 
     <Fact>

@@ -145,12 +145,20 @@ Public Class ImapClient
         Dim line As String
         Try
             line = _reader.ReadLine()
-        Catch ex As IOException When TypeOf ex.InnerException Is SocketException AndAlso CType(ex.InnerException, SocketException).SocketErrorCode = SocketError.TimedOut
+        Catch ex As IOException When IsTimeout(ex)
             Throw New TimeoutException("No line from the server within " & _timeout & " minutes", ex)
         End Try
         If line Is Nothing Then Throw New IOException("The server closed the connection")
         RaiseEvent GotMessage(line)
         Return line
+    End Function
+
+    ''' <summary>
+    ''' A read that timed out: TimedOut, or WouldBlock as Mono reports it.
+    ''' </summary>
+    Private Shared Function IsTimeout(ByVal ex As IOException) As Boolean
+        Dim cause As SocketException = TryCast(ex.InnerException, SocketException)
+        Return cause IsNot Nothing AndAlso (cause.SocketErrorCode = SocketError.TimedOut OrElse cause.SocketErrorCode = SocketError.WouldBlock)
     End Function
 
     Private Shared Function Quote(ByVal text As String) As String
