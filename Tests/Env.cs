@@ -106,17 +106,32 @@ static class Env
         return (T)target.GetType().GetField(name, BindingFlags.NonPublic | BindingFlags.Instance).GetValue(target);
     }
 
-    /// <summary>Waits on another thread for the open form with this title, then acts on it on its own thread.</summary>
-    public static Thread OnDialog(string title, Action<Form> act)
+    /// <summary>
+    /// Calls open, which shows a dialog with this title, and acts on the dialog from another thread on the
+    /// dialog's own thread; a failure there closes the dialog and is thrown here.
+    /// </summary>
+    public static void Dialog(string title, Action open, Action<Form> act)
     {
+        Exception error = null;
         Thread t = new Thread(() =>
         {
             Form form = null;
-            Until(() => (form = Application.OpenForms.Cast<Form>().FirstOrDefault(f => f.Text == title && f.Visible)) != null);
-            form.Invoke((MethodInvoker)(() => act(form)));
+            try
+            {
+                Until(() => (form = Application.OpenForms.Cast<Form>().FirstOrDefault(f => f.Text == title && f.Visible)) != null);
+                form.Invoke((MethodInvoker)(() => act(form)));
+            }
+            catch (Exception e)
+            {
+                error = e;
+                form?.Invoke((MethodInvoker)form.Close);
+            }
         });
         t.Start();
-        return t;
+        open();
+        t.Join();
+        if (error != null)
+            throw error;
     }
 
     public static void Until(Func<bool> done, int seconds = 20)

@@ -120,8 +120,7 @@ public class SettingsTests
             Form1 form = new Form1();
             form.Show();
             bool shown = false;
-            Env.OnDialog("Help", box => { shown = true; box.Close(); });
-            Env.Field<Button>(form, "button1").PerformClick();
+            Env.Dialog("Help", Env.Field<Button>(form, "button1").PerformClick, box => { shown = true; box.Close(); });
             Assert.True(shown);
             form.Close();
         });
@@ -129,8 +128,7 @@ public class SettingsTests
 
     static void Options(Form1 form, Action<frmSetup> act)
     {
-        Env.OnDialog("Options", dialog => act((frmSetup)dialog));
-        Env.Field<Button>(form, "btnSetup").PerformClick();
+        Env.Dialog("Options", Env.Field<Button>(form, "btnSetup").PerformClick, dialog => act((frmSetup)dialog));
     }
 
     [Fact]

@@ -7,8 +7,7 @@ namespace OpenNETCF.Security.Cryptography
 {
     public enum DataProtectionScope
     {
-        CurrentUser,
-        LocalMachine
+        CurrentUser
     }
 
     public static class ProtectedData
