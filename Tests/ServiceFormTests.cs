@@ -159,6 +159,7 @@ public class ServiceFormTests : IClassFixture<Servers>, IDisposable
     public void TheMenuConfirmsReconnectsHidesShowsAndExits()
     {
         ServiceForm form = StartConnected();
+        ImapClient first = Env.Field<ImapClient>(form, "_imapClient");
         MenuItem options = form.Menu.MenuItems[0];
         Env.OnUi(() => options.MenuItems[1].PerformClick());
         Env.Until(() => Log.Contains("Socket returned OK, resetting IDLE") && Log.Contains("OK Idle completed"));
@@ -174,6 +175,11 @@ public class ServiceFormTests : IClassFixture<Servers>, IDisposable
         Env.OnUi(() => options.MenuItems[0].PerformClick());
         Env.Until(() => form.IsDisposed);
         Assert.Contains("Program is now exiting", Log);
+        // Neither the reconnect nor the exit counts as a lost connection or starts another session.
+        Thread.Sleep(1000);
+        Assert.Equal(2, Count("New Session Started"));
+        Assert.Null(Env.Read("TimeoutValue"));
+        Assert.False(first.SocketStatus());
     }
 
     [Fact]
@@ -192,6 +198,13 @@ public class ServiceFormTests : IClassFixture<Servers>, IDisposable
         Assert.False((bool)Env.Call(form, "_StatusTimer_Tick"));
         Env.Until(() => form.IsDisposed);
         Assert.Contains("Registry not setup, Please run the Email Settings program", Log);
+
+        Settings("alicepw");
+        form = StartConnected();
+        Registry.CurrentUser.OpenSubKey("Software\\SyteRia\\ES Settings", true).DeleteValue("IMAPRunning");
+        Assert.False((bool)Env.Call(form, "_StatusTimer_Tick"));
+        Env.Until(() => form.IsDisposed);
+        Assert.Contains("Registry not setup, make sure you run Email Settings", Log);
     }
 
     [Fact]
@@ -218,6 +231,8 @@ public class ServiceFormTests : IClassFixture<Servers>, IDisposable
         }
         Assert.Equal(4, Count("Message: 491"));
         Assert.Equal(2, Count("Today Screen Redraw"));
+        // A window that nobody listens to yet, as while it is created.
+        Env.Call(new MyMessageWindow(), "WndProc", new Microsoft.WindowsCE.Forms.Message { Msg = 49152 });
     }
 
     [Fact]

@@ -29,11 +29,11 @@ public class MyMessageWindow: MessageWindow
 	/// </summary>
 	protected override void WndProc(ref Message m) 
 	{
-		this.eh_NewMessage(m, new EventArgs());
+		this.eh_NewMessage?.Invoke(m, new EventArgs());
 		// Both bounds are exclusive, so exactly ten values qualify.
 		if (m.Msg > 49151 && m.Msg < 49162)
 		{
-			this.eh_redrawToday(null, new EventArgs());
+			this.eh_redrawToday?.Invoke(null, new EventArgs());
 		}
 		base.WndProc(ref m);
 	}

@@ -268,8 +268,8 @@ namespace ImapIdleService
             try
             {
                 _messageWindow.Dispose();
-                _imapClient.Disconnect();
                 _clientThread.Abort();
+                _imapClient.Disconnect();
                 _SystemCheckThread.Abort();
             }
             catch (Exception ex)
@@ -307,6 +307,11 @@ namespace ImapIdleService
                 else
                     PrintMessage("Connection should hold", "ConnectionManager");
                 _imapClient.Connect(_connectionSettings.username, _connectionSettings.password);
+            }
+            catch (Exception) when ((Thread.CurrentThread.ThreadState & ThreadState.AbortRequested) != 0)
+            {
+                // Force Reconnect and closing abort this thread, and the session goes with it (Mono
+                // ends a blocked read with an IOException first).
             }
             catch (TimeoutException)
             {
@@ -512,19 +517,19 @@ namespace ImapIdleService
                 case ConnectionStatus.Disconnected:
                     {
                         string s2 = root.Replace(fileName, "notifyred.ico");
-                        _notifyIcon.Icon = new Icon(System.IO.File.OpenRead(s2));
+                        _notifyIcon.Icon = new Icon(s2);
                         break;
                     }
                 case ConnectionStatus.Connected:
                     {
                         string s2 = root.Replace(fileName, "notifygreen.ico");
-                        _notifyIcon.Icon = new Icon(System.IO.File.OpenRead(s2));
+                        _notifyIcon.Icon = new Icon(s2);
                         break;
                     }
                 case ConnectionStatus.GotNewMail:
                     {
                         string s2 = root.Replace(fileName, "notifyyellow.ico");
-                        _notifyIcon.Icon = new Icon(System.IO.File.OpenRead(s2));
+                        _notifyIcon.Icon = new Icon(s2);
                         break;
                     }
             }
@@ -581,7 +586,7 @@ namespace ImapIdleService
                         case ConnectionStatus.Disconnected:
                             {
                                 string s2 = root.Replace(fileName, "notifyred.ico");
-                                _notifyIcon.Icon = new Icon(System.IO.File.OpenRead(s2));
+                                _notifyIcon.Icon = new Icon(s2);
                                 break;
                             }
                         case ConnectionStatus.Connected:
@@ -600,13 +605,13 @@ namespace ImapIdleService
                                     
                                 }
                                 string s2 = root.Replace(fileName, "notifygreen.ico");
-                                _notifyIcon.Icon = new Icon(System.IO.File.OpenRead(s2));
+                                _notifyIcon.Icon = new Icon(s2);
                                 break;
                             }
                         case ConnectionStatus.GotNewMail:
                             {
                                 string s2 = root.Replace(fileName, "notifyyellow.ico");
-                                _notifyIcon.Icon = new Icon(System.IO.File.OpenRead(s2));
+                                _notifyIcon.Icon = new Icon(s2);
                                 break;
                             }
                     }
@@ -628,8 +633,8 @@ namespace ImapIdleService
                     case ConnectionStatus.Disconnected:
                         {
                             string s2 = root.Replace(fileName, "notifyred.ico");
-                            _notifyIcon.Icon = new Icon(System.IO.File.OpenRead(s2));
-                            this.Icon = new Icon(System.IO.File.OpenRead(s2));
+                            _notifyIcon.Icon = new Icon(s2);
+                            this.Icon = new Icon(s2);
                             break;
                         }
                     case ConnectionStatus.Connected:
@@ -644,13 +649,13 @@ namespace ImapIdleService
                                     ShowWindow(this.Handle, SW_MINIMIZED);
                             }
                             string s2 = root.Replace(fileName, "notifygreen.ico");
-                            _notifyIcon.Icon = new Icon(System.IO.File.OpenRead(s2));
+                            _notifyIcon.Icon = new Icon(s2);
                             break;
                         }
                     case ConnectionStatus.GotNewMail:
                         {
                             string s2 = root.Replace(fileName, "notifyyellow.ico");
-                            _notifyIcon.Icon = new Icon(System.IO.File.OpenRead(s2));
+                            _notifyIcon.Icon = new Icon(s2);
                             break;
                         }
                 }
@@ -935,9 +940,10 @@ namespace ImapIdleService
         {
             try
             {
-                // The old client thread is stopped first, so two loops never hold sessions at the
-                // same time.
+                // The old client thread is stopped and its connection closed first, so two loops
+                // never hold sessions at the same time.
                 _clientThread.Abort();
+                _imapClient.Disconnect();
                 StartNewSession();
             }
             catch (Exception ex)
