@@ -147,14 +147,14 @@ public class SettingsTests
                 Assert.Equal("alice", dialog.textBoxUserName.Text);
                 ((CheckBox)dialog.Controls["checkBoxSaturday"]).Checked = true;
                 dialog.checkBoxEnableIMAP.Checked = true;
-                dialog.textBoxPassword.Text = "alicepw";
+                dialog.textBoxPassword.Text = "alicepwé";
                 dialog.Menu.MenuItems[0].PerformClick();
             });
             Assert.Equal("0111111", Env.Read("DaysOfWeek"));
             connSettings settings = new connSettings();
             Assert.True(settings.loadsettings());
             Assert.Equal("alice", settings.username);
-            Assert.Equal("alicepw", settings.password);
+            Assert.Equal("alicepwé", settings.password);
             Assert.Equal(993, settings.port);
             Assert.Equal("Office IMAP", settings.mailBoxName);
             Assert.Equal("True", Env.Read("HideForm"));

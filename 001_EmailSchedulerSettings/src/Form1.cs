@@ -271,12 +271,12 @@ namespace EmailSchedulerSettings {
                     Registry.SetValue(strRegKey, "IMAPPort", frmsetup.textBoxPortNumber.Text);
                     Registry.SetValue(strRegKey, "HideForm", frmsetup.checkBoxHideForm.Checked.ToString());
 
-                    ASCIIEncoding ByteConverter = new ASCIIEncoding();
+                    UTF8Encoding ByteConverter = new UTF8Encoding();
                     //ProtectedData encryption
 
                     byte[] dataToEncryptPW = ByteConverter.GetBytes(frmsetup.textBoxPassword.Text);
                     // CurrentUser scope ties the blob to this user, so another user's context
-                    // cannot unprotect it. Text is ASCII-encoded first, and the reader must decode
+                    // cannot unprotect it. Text is UTF-8-encoded first, and the reader must decode
                     // with the same encoding.
                     byte[] encryptedDataPW = ProtectedData.Protect(dataToEncryptPW, null, DataProtectionScope.CurrentUser);
 

@@ -113,6 +113,22 @@ Public Class ImapClientTests
     End Sub
 
     <Fact>
+    Public Sub APasswordOutsideAsciiLogsIn()
+        ' Dovecot looks at its password file again at most once a second.
+        Dim passwd As String = Path.Combine(_server.Dir, "passwd")
+        File.WriteAllText(passwd, "alice:{PLAIN}alicepwé" & vbLf)
+        Thread.Sleep(1100)
+        Try
+            Session("alicepwé")
+            Until(Function() _notices = 1)
+            _client.Disconnect()
+        Finally
+            File.WriteAllText(passwd, "alice:{PLAIN}alicepw" & vbLf)
+            Thread.Sleep(1100)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub ResetIdleAndSendRunBetweenTwoIdles()
         Session("alicepw")
         Until(Function() _notices = 1)

@@ -52,7 +52,7 @@ Public Class ImapClient
                 stream = ssl
             End If
             _reader = New StreamReader(stream, Encoding.ASCII)
-            _writer = New StreamWriter(stream, Encoding.ASCII)
+            _writer = New StreamWriter(stream, New UTF8Encoding(False))
             _writer.NewLine = vbCrLf
             _writer.AutoFlush = True
             ReadLine()

@@ -44,9 +44,9 @@ namespace ImapIdleService
                     host = (string)Microsoft.Win32.Registry.GetValue(base1, "ServerAddress", "");
                     // UserName and Password are stored as data-protection blobs for the current
                     // user. Unprotect only works for that user on that device, and the result is
-                    // decoded as ASCII.
+                    // decoded as UTF-8.
                     byte[] s2 = (byte[])Microsoft.Win32.Registry.GetValue(base1, "UserName", "");
-                    System.Text.ASCIIEncoding encoder = new System.Text.ASCIIEncoding();
+                    System.Text.UTF8Encoding encoder = new System.Text.UTF8Encoding();
                     byte[] unprotectedBytes = OpenNETCF.Security.Cryptography.ProtectedData.Unprotect(s2, null, OpenNETCF.Security.Cryptography.DataProtectionScope.CurrentUser);
                     username = encoder.GetString(unprotectedBytes, 0, unprotectedBytes.Length);
                     s2 = (byte[])Microsoft.Win32.Registry.GetValue(base1, "Password", "");
