@@ -191,12 +191,14 @@ namespace EmailSchedulerSettings {
                 // Per-account subkeys are removed before rewriting, so slots for accounts that are
                 // no longer listed do not survive. A failure here is only logged and the save
                 // continues.
-                RegistryKey rk = Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software\\SyteRia\\ES Settings");
-                string[] rkSKN = rk.GetSubKeyNames();
-                for (int i = 0; i < rkSKN.Length; i++)
+                using (RegistryKey rk = Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software\\SyteRia\\ES Settings"))
                 {
-                    rk.DeleteSubKey(i.ToString(), true);
-            }
+                    string[] rkSKN = rk.GetSubKeyNames();
+                    for (int i = 0; i < rkSKN.Length; i++)
+                    {
+                        rk.DeleteSubKey(i.ToString(), true);
+                    }
+                }
         }
             catch (Exception ex)
             {
@@ -224,6 +226,7 @@ namespace EmailSchedulerSettings {
             System.Diagnostics.Process p = new System.Diagnostics.Process();
             p.StartInfo.FileName = emailSchedulerPath;
             p.Start();
+            p.Close();
 
             this.Close();
 
