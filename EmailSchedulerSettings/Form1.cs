@@ -138,7 +138,7 @@ namespace EmailSchedulerSettings {
             }
             catch (Exception e)
             {
-                MessageBox.Show("error: " + e.Message.ToString());
+                MessageBox.Show("error: " + e.Message);
                 return false;
             }
             return true;

@@ -10,17 +10,17 @@ public class MyMessageWindow: MessageWindow
     public event EventHandler NewMessage
     {
         [MethodImpl(MethodImplOptions.Synchronized)]
-        add{this.eh_NewMessage +=(EventHandler) value;}
+        add{this.eh_NewMessage += value;}
         [MethodImpl(MethodImplOptions.Synchronized)]
-        remove{ this.eh_NewMessage -=(EventHandler) value;}
+        remove{ this.eh_NewMessage -= value;}
     }
     private EventHandler eh_redrawToday;
     public event EventHandler RedrawToday
     {
         [MethodImpl(MethodImplOptions.Synchronized)]
-        add{this.eh_redrawToday +=(EventHandler) value;}
+        add{this.eh_redrawToday += value;}
         [MethodImpl(MethodImplOptions.Synchronized)]
-        remove{ this.eh_redrawToday -=(EventHandler) value;}
+        remove{ this.eh_redrawToday -= value;}
     }
     
 	/// <summary>

@@ -220,7 +220,7 @@ namespace ImapIdleService
             ConnectionLost += new EventHandler(ServiceForm_ConnectionLost);
 
             PrintMessage("Setting Min Power Req.", Name);
-            bool Reslt = PowerPolicyNotify(3,1);
+            PowerPolicyNotify(3,1);
             
             // Setting Connected first means the call below always moves the status from a
             // different value to Disconnected, so the red icon and status text are drawn at
@@ -257,7 +257,7 @@ namespace ImapIdleService
         protected override void OnClosing(System.ComponentModel.CancelEventArgs e)
         {
             PrintMessage("Removing Power Req.", Name);
-            bool Reslt = PowerPolicyNotify(3, 0);
+            PowerPolicyNotify(3, 0);
             
             PrintMessage("Removing Icon", Name);
             _notifyIcon.Dispose();

@@ -51,7 +51,6 @@ namespace ImapIdleService
                     username = encoder.GetString(unprotectedBytes, 0, unprotectedBytes.Length);
                     s2 = (byte[])Microsoft.Win32.Registry.GetValue(base1, "Password", "");
                     
-                    byte[] bytes2 = encoder.GetBytes(s1);
                     byte[] unprotectedBytes2 = OpenNETCF.Security.Cryptography.ProtectedData.Unprotect(s2, null, OpenNETCF.Security.Cryptography.DataProtectionScope.CurrentUser);
                     password = encoder.GetString(unprotectedBytes2, 0, unprotectedBytes2.Length);
                     s1 = (string)Microsoft.Win32.Registry.GetValue(base1, "debug", "");
